@@ -371,6 +371,7 @@ Partial Public Class FrmTrlPayForeignV1
     End Sub
 
     Private Sub GetCurrentData(Optional ByVal parAcmNo As Int32 = -1, Optional ByVal parAcmNo1 As Int32 = 0, Optional ByVal parAcmWordNum As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing)
+        GetCurrentIndex() '記住目前頁次與列，新增修改時維持選取
     End Sub
 
     Private Sub MoveToCurrentData(Optional ByVal parAcmNo As Int32 = -1, Optional ByVal parAcmWordNum As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional parAcmNo1 As Int32 = 0)
@@ -424,6 +425,7 @@ Partial Public Class FrmTrlPayForeignV1
     End Sub
 
     Private Sub ShowGridSelectData(ByVal parRow As DataRow)
+        GetCurrentData(parRow("acmNo"), parRow("acmNo1"), parRow("acmWordNum") & "")
     End Sub
 
     Protected Sub TBSearchSql_TextChanged(sender As Object, e As EventArgs) Handles TBSearchSql.TextChanged
@@ -792,6 +794,11 @@ Partial Public Class FrmTrlPayForeignV1
     End Sub
 
     Private Sub TxtClear(Optional parReSetFlag As Boolean = False)
+        TBAcmPassDate.Text = ""
+        CBAccPassFlag.Checked = False
+        CBSecrearyFlag.Checked = False
+        CBAcpUnitPassFlag.Checked = False
+        TBAbsenceNo.Value = ""
     End Sub
 
     Private Sub ClearMasterData()
