@@ -1220,7 +1220,7 @@ Partial Public Class FrmTrlPayForeignV1
             If CBAccPassFlag.Checked Then
                 strAcpPassDate = TBAcmPassDate.Text.ToMyWesternDate()
                 If strAcpPassDate.ToString() = "" Then
-                    strAcpPassDate = Now.Date().ToMyChineseDate()
+                    strAcpPassDate = Now.Date().ToString("yyyy/MM/dd")
                 End If
             Else
                 strAcpPassDate = ""

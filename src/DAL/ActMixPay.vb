@@ -36,7 +36,7 @@ Namespace Global.DB.ActMixPay.DAT
                                             parCm As SqlCommand, parCn As SqlConnection, parTrans As SqlTransaction)
             DBFun.Exec("UPDATE actPayMix SET acpPassFlag = @flag, acpPassDate = @date, acpPassUser = @user, acpPassDTime = @dtime " &
                        "WHERE acmYear = @year AND acmNo = @acmNo AND acmNo1 = @acmNo1 AND acpPayYear = @payYear AND acpPayNoPrv = @payNoPrv",
-                       parCn, parTrans, "@flag", parPassFlag, "@date", If(IsDate(parPassDate), CDate(parPassDate), Nothing), "@user", parPassUser,
+                       parCn, parTrans, "@flag", parPassFlag, "@date", If(IsDate(parPassDate), CObj(CDate(parPassDate)), Nothing), "@user", parPassUser,
                        "@dtime", parPassDTime, "@year", parAcmYear, "@acmNo", parAcmNo, "@acmNo1", parAcmNo1, "@payYear", parAcpPayYear, "@payNoPrv", parAcpPayNoPrv)
         End Sub
 
