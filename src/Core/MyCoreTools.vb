@@ -123,6 +123,21 @@ Namespace Global.MyCoreTools
             End Get
         End Property
 
+        ''' <summary>顯示已存的資料(新增、修改中保留輸入)</summary>
+        Protected Overridable Sub ShowData()
+        End Sub
+
+        ''' <summary>存檔失敗後回到編輯</summary>
+        Public Sub BtnAddStatus()
+            SetInputsEnabled(True)
+        End Sub
+
+        Protected Overrides Sub OnPreRender(e As EventArgs)
+            If Not IsEditing Then ShowData()
+            SetInputsEnabled(IsEditing)
+            MyBase.OnPreRender(e)
+        End Sub
+
         ''' <summary>開放或鎖住 UC 內所有輸入欄</summary>
         Protected Sub SetInputsEnabled(parEnabled As Boolean, Optional parContainer As Control = Nothing)
             For Each objCtrl As Control In If(parContainer, Me).Controls

@@ -13,7 +13,7 @@ Namespace Global.UI.ActMixPay.UC
         Public Property actPayVisaDT As DataTable
         Public Property actPayVisa1DT As DataTable
 
-        Private Sub ShowData()
+        Protected Overrides Sub ShowData()
             Dim dt As DataTable = actPayMix.GetSelectDT(AcmYear, AcmNo, AcmNo1, acpPayYear, acpPayNoPrv)
             TBAcpPayName.Text = If(dt.Rows.Count > 0, dt.Rows(0)("acpPayName") & "", "")
             LBAcpMoney.Text = If(dt.Rows.Count > 0, String.Format("{0:N0}", dt.Rows(0)("acpMoney")), "")
@@ -26,10 +26,6 @@ Namespace Global.UI.ActMixPay.UC
 
         Public Sub EditData()
             ShowData()
-        End Sub
-
-        Public Sub BtnAddStatus()
-            SetInputsEnabled(True)
         End Sub
 
         Public Sub SaveData(parTrans As SqlTransaction)
@@ -49,12 +45,6 @@ Namespace Global.UI.ActMixPay.UC
         Public Sub DeleteData(parTrans As SqlTransaction)
             DBFun.Exec("DELETE FROM actPayMix" & PayKeyWhere, parTrans.Connection, parTrans, PayKeys)
             BL.DALRIVIKTrl.Biz.CheckTrlData.UpdateMainTableMoneyTrl2(AcmYear, AcmNo, AcmNo1, acpPayYear, acpPayNoPrv, parTrans.Connection, parTrans) '動支已付金額隨之更新
-        End Sub
-
-        Protected Overrides Sub OnPreRender(e As EventArgs)
-            If Not IsEditing Then ShowData()
-            SetInputsEnabled(IsEditing)
-            MyBase.OnPreRender(e)
         End Sub
     End Class
 End Namespace

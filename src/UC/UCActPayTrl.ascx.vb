@@ -31,7 +31,7 @@ Namespace Global.UI.TrlMixPay.UC
             LBAcpTrlMoney.Text = If(parDT.Rows.Count > 0, String.Format("{0:N0}", parDT.Rows(0)("acpTrlMoney")), "")
         End Sub
 
-        Private Sub ShowData()
+        Protected Overrides Sub ShowData()
             Dim dt As DataTable = GetSavedDT()
             SetUCDataSource(dt)
             AcpTrlNo = If(dt.Rows.Count > 0, dt.Rows(0)("acpTrlNo"), 0)
@@ -47,10 +47,6 @@ Namespace Global.UI.TrlMixPay.UC
             If AcpTrlNo = 0 Then AddData()
         End Sub
 
-        Public Sub BtnAddStatus()
-            SetInputsEnabled(True)
-        End Sub
-
         Public Sub SaveData(parTrans As SqlTransaction)
             DeleteData(parTrans)
             Dim dt As DataTable = GetSavedDT().Clone()
@@ -63,12 +59,6 @@ Namespace Global.UI.TrlMixPay.UC
 
         Public Sub DeleteData(parTrans As SqlTransaction)
             DBFun.Exec("DELETE FROM actPayTrl" & PayKeyWhere, parTrans.Connection, parTrans, PayKeys)
-        End Sub
-
-        Protected Overrides Sub OnPreRender(e As EventArgs)
-            If Not IsEditing Then ShowData()
-            SetInputsEnabled(IsEditing)
-            MyBase.OnPreRender(e)
         End Sub
     End Class
 End Namespace

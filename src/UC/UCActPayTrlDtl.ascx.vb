@@ -34,10 +34,6 @@ Namespace Global.UI.TrlMixPay.UC
             DataSource = WithBlankRows(GetSavedDT(), 2)
         End Sub
 
-        Public Sub BtnAddStatus()
-            SetInputsEnabled(True)
-        End Sub
-
         Public Sub SaveData(parTrans As SqlTransaction)
             DeleteData(parTrans)
             Dim dt As DataTable = GetSavedDT().Clone()
@@ -56,15 +52,11 @@ Namespace Global.UI.TrlMixPay.UC
             DBFun.Exec("DELETE FROM actPayDtlTrl" & PayKeyWhere, parTrans.Connection, parTrans, PayKeys)
         End Sub
 
-        Protected Overrides Sub OnPreRender(e As EventArgs)
-            If Not IsEditing Then
-                Dim intTrlNo As Integer = AcpTrlNo
-                RaiseEvent GetAcpTrlNo(AcmYear, AcmNo, AcmNo1, acpPayYear, intTrlNo)
-                AcpTrlNo = intTrlNo
-                DataSource = GetSavedDT()
-            End If
-            SetInputsEnabled(IsEditing)
-            MyBase.OnPreRender(e)
+        Protected Overrides Sub ShowData()
+            Dim intTrlNo As Integer = AcpTrlNo
+            RaiseEvent GetAcpTrlNo(AcmYear, AcmNo, AcmNo1, acpPayYear, intTrlNo)
+            AcpTrlNo = intTrlNo
+            DataSource = GetSavedDT()
         End Sub
     End Class
 End Namespace

@@ -54,10 +54,6 @@ Namespace Global.UI.ActMixPay.UC
             Bind(WithBlankRows(GetSavedDT(), 2))
         End Sub
 
-        Public Sub BtnAddStatus()
-            SetInputsEnabled(True)
-        End Sub
-
         Public Sub SaveData(parTrans As SqlTransaction)
             DeleteData(parTrans)
             DBFun.InsertRows("actPayVisaMix", If(AcmNo1 > 0, actPayVisa1DT, actPayVisaDT), parTrans.Connection, parTrans)
@@ -67,10 +63,8 @@ Namespace Global.UI.ActMixPay.UC
             DBFun.Exec("DELETE FROM actPayVisaMix" & PayKeyWhere, parTrans.Connection, parTrans, PayKeys)
         End Sub
 
-        Protected Overrides Sub OnPreRender(e As EventArgs)
-            If Not IsEditing Then Bind(GetSavedDT())
-            SetInputsEnabled(IsEditing)
-            MyBase.OnPreRender(e)
+        Protected Overrides Sub ShowData()
+            Bind(GetSavedDT())
         End Sub
     End Class
 End Namespace

@@ -27,7 +27,7 @@ Namespace Global.UI.ActMixPay.UC
             End Get
         End Property
 
-        Protected Overrides Sub OnPreRender(e As EventArgs)
+        Protected Overrides Sub ShowData()
             Dim dt As DataTable = GetActDT()
             Dim dr As DataRow = If(dt.Rows.Count > 0, dt.Rows(0), dt.NewRow())
             LBAcmWordNum.Text = dr("acmWordNum") & If(AcmNo1 > 0 AndAlso dt.Rows.Count > 0, "-" & AcmNo1, "")
@@ -36,7 +36,6 @@ Namespace Global.UI.ActMixPay.UC
             LBAcmMemo.Text = dr("acmMemo") & ""
             LBAcmMoney.Text = String.Format("{0:N0}", dr("acmMoney"))
             LBAcmPayMoney.Text = String.Format("{0:N0}", dr("acmPayMoney"))
-            MyBase.OnPreRender(e)
         End Sub
     End Class
 End Namespace
