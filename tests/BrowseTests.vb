@@ -68,6 +68,16 @@ Public Class BrowseTests
         Assert.Contains(c.Alerts(), Function(a) a.Contains("查無此動支編號"))
     End Sub
 
+    <Fact> ' find by number refuses a record its unit has not passed (accounting mode) or of another unit (unit mode)
+    Public Sub FindByNumber_RefusesUnpassedOrOtherUnit()
+        Dim c = WebFormClient.SignedIn()
+        c.PostBack("TBSearchSql", Nothing, {"TBSearchSql", "A0012"})
+        Assert.Contains(c.Alerts(), Function(a) a.Contains("單位尚未審核"))
+        c = WebFormClient.OnRecord("A0012")
+        c.PostBack("TBSearchSql", Nothing, {"TBSearchSql", "A0013"})
+        Assert.Contains(c.Alerts(), Function(a) a.Contains("不屬於本單位"))
+    End Sub
+
     <Fact> ' empty search keeps the view, a memo condition searches all months and units
     Public Sub Search_EmptyListsAll_ConditionNarrows()
         Dim c = WebFormClient.SignedIn()
