@@ -160,6 +160,11 @@ Namespace Global.MyCoreTools
             End Get
         End Property
 
+        ''' <summary>刪除此帳務在該資料表的資料列</summary>
+        Protected Sub DeletePayRows(parTable As String, parTrans As SqlTransaction)
+            DB.BaseSql.DAT.DBFun.Exec("DELETE FROM " & parTable & PayKeyWhere, parTrans.Connection, parTrans, PayKeys)
+        End Sub
+
         Protected Const PayKeyWhere As String = " WHERE acmYear = @year AND acmNo = @acmNo AND acmNo1 = @acmNo1 AND acpPayYear = @payYear AND acpPayNoPrv = @payNoPrv"
     End Class
 

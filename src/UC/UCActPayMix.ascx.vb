@@ -43,7 +43,7 @@ Namespace Global.UI.ActMixPay.UC
         End Sub
 
         Public Sub DeleteData(parTrans As SqlTransaction)
-            DBFun.Exec("DELETE FROM actPayMix" & PayKeyWhere, parTrans.Connection, parTrans, PayKeys)
+            DeletePayRows("actPayMix", parTrans)
             BL.DALRIVIKTrl.Biz.CheckTrlData.UpdateMainTableMoneyTrl2(AcmYear, AcmNo, AcmNo1, acpPayYear, acpPayNoPrv, parTrans.Connection, parTrans) '動支已付金額隨之更新
         End Sub
     End Class

@@ -58,7 +58,7 @@ Namespace Global.UI.TrlMixPay.UC
         End Sub
 
         Public Sub DeleteData(parTrans As SqlTransaction)
-            DBFun.Exec("DELETE FROM actPayTrl" & PayKeyWhere, parTrans.Connection, parTrans, PayKeys)
+            DeletePayRows("actPayTrl", parTrans)
         End Sub
     End Class
 End Namespace

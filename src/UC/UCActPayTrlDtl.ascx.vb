@@ -49,7 +49,7 @@ Namespace Global.UI.TrlMixPay.UC
         End Sub
 
         Public Sub DeleteData(parTrans As SqlTransaction)
-            DBFun.Exec("DELETE FROM actPayDtlTrl" & PayKeyWhere, parTrans.Connection, parTrans, PayKeys)
+            DeletePayRows("actPayDtlTrl", parTrans)
         End Sub
 
         Protected Overrides Sub ShowData()

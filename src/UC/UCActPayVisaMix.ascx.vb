@@ -60,7 +60,7 @@ Namespace Global.UI.ActMixPay.UC
         End Sub
 
         Public Sub DeleteData(parTrans As SqlTransaction)
-            DBFun.Exec("DELETE FROM actPayVisaMix" & PayKeyWhere, parTrans.Connection, parTrans, PayKeys)
+            DeletePayRows("actPayVisaMix", parTrans)
         End Sub
 
         Protected Overrides Sub ShowData()
