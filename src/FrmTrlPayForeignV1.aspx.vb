@@ -372,6 +372,7 @@ Partial Public Class FrmTrlPayForeignV1
 
     Private Sub GetCurrentData(Optional ByVal parAcmNo As Int32 = -1, Optional ByVal parAcmNo1 As Int32 = 0, Optional ByVal parAcmWordNum As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing)
         GetCurrentIndex() '記住目前頁次與列，新增修改時維持選取
+        bolReLoadAcpPayNoPrv = True '載入所示動支的帳務編號
     End Sub
 
     Private Sub MoveToCurrentData(Optional ByVal parAcmNo As Int32 = -1, Optional ByVal parAcmWordNum As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional parAcmNo1 As Int32 = 0)
@@ -799,6 +800,7 @@ Partial Public Class FrmTrlPayForeignV1
         CBSecrearyFlag.Checked = False
         CBAcpUnitPassFlag.Checked = False
         TBAbsenceNo.Value = ""
+        bolReLoadAcpPayNoPrv = True '無資料時清空帳務編號
     End Sub
 
     Private Sub ClearMasterData()

@@ -78,14 +78,20 @@ Public Class BrowseTests
         Assert.Contains(c.Alerts(), Function(a) a.Contains("不屬於本單位"))
     End Sub
 
-    <Fact> ' empty search keeps the view, a memo condition searches all months and units
+    <Fact> ' empty search keeps the view, a memo condition searches all months and units; the shown record's payments follow
     Public Sub Search_EmptyListsAll_ConditionNarrows()
         Dim c = WebFormClient.SignedIn()
         c.PostBack("", "BtnSearch=搜尋", {"TBFindSql", ""})
         Assert.Equal(AllD01Dec, c.Rows())
+        c.PostBack(c.Link("選</a>\s*</td><td>\s*<span[^>]*>A0002<"))
+        Assert.Equal("1", c.Value("DDLAcpPayNoPrv"))
         c.PostBack("", "BtnSearch=搜尋", {"TBFindSql", " And IsNull(M1.acmMemo, M.acmMemo) LIKE '%考察 1%'"})
         Assert.Equal({"A0019", "A0018", "A0017", "A0016", "A0015", "A0014", "A0013", "A0011", "A0010", "A0001"}, c.Rows())
-        Assert.Equal({"10", "0", "", "A0019"}, {c.Value("LBRecordCnt"), c.Value("DDLSortMonth"), c.Value("DDLSortDep"), c.Value("LBAcmWordNum")})
+        Assert.Equal({"10", "0", "", "A0019", ""}, {c.Value("LBRecordCnt"), c.Value("DDLSortMonth"), c.Value("DDLSortDep"), c.Value("LBAcmWordNum"), c.Value("DDLAcpPayNoPrv")})
+        Assert.True(c.Has("BtnEdit", "disabled") AndAlso c.Has("BtnDelete", "disabled") AndAlso c.Has("BtnPrint", "disabled"))
+        c.PostBack("", "BtnSearch=搜尋", {"TBFindSql", " And IsNull(M1.acmMemo, M.acmMemo) LIKE '%zzz%'"})
+        Assert.Equal({"0", ""}, {c.Value("LBRecordCnt"), c.Value("DDLAcpPayNoPrv")})
+        Assert.True(c.Has("BtnPrint", "disabled"))
     End Sub
 
     <Fact> ' opening with acmwordnum lists only that record
