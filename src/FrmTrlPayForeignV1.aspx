@@ -15,7 +15,7 @@
         function fnCallSearchDialog() {
             var s = prompt('搜尋事由(空白為全部)', '');
             if (s === null) return;
-            document.getElementById('TBFindSql').value = s.trim() === '' ? '' : " And IsNull(M1.acmMemo, M.acmMemo) LIKE '%" + s.trim().replace(/'/g, "''") + "%'";
+            document.getElementById('TBFindSql').value = s.trim();
         }
         function DisableAfterSubmit() {
             document.getElementById('BtnSave').disabled = true;

@@ -88,9 +88,9 @@ Partial Public Class FrmTrlPayForeignV1
         objUCActPayTrl = UCActPayTrl1
         objUCActPayTrlDtl = UCActPayTrlDtl1
         strModFlag = objParamBox.Get_Mode
+        '加入UC事件
+        AddHandler objUCActPayTrlDtl.GetAcpTrlNo, AddressOf SetAcpTrlNo
         If Not IsPostBack Then
-            '加入UC事件
-            AddHandler objUCActPayTrlDtl.GetAcpTrlNo, AddressOf SetAcpTrlNo
 
             DDLSortMonth.SelectedIndex = intDefMonth
             BtnDelete.Attributes.Add("onclick", "if(confirm('是否確定刪除本筆資料?')) return confirm('確定要永久刪除本筆資料?'); else return false;") '刪除按紐
@@ -440,7 +440,7 @@ Partial Public Class FrmTrlPayForeignV1
             aryField = Trim(TBSearchSql.Text).Split("-") '去除前後空格
             strAcmWordNum = aryField(0)
             If Not UBound(aryField) < 1 Then
-                intAcmNo1 = CType(aryField(1), Int32)
+                If Not Int32.TryParse(aryField(1), intAcmNo1) Then intAcmNo1 = -1 '副號非數字：查無此動支編號
             End If
 
             strVar = CoreFun.ChkSearchAcmWordNumP(intDefYear, strAcmWordNum, intAcmNo1, objParamBox.Get_Mode, MySessionTools.SessionManager.Default_UnitNo, objParamBox.Get_AcmKidNum, "", "M", objParamBox.Get_LoadSortDepFlag, objParamBox.Get_ShowNotUnitPassData, strSortDep, intSMonth, strSortPassFlag)
@@ -560,7 +560,7 @@ Partial Public Class FrmTrlPayForeignV1
                 strTemp &= " And dbo.fn_GetSortPassFlagByMixPay(IsNull(M1.acmYear, M.acmYear), IsNull(M1.acmNo, M.acmNo),IsNull(M1.acmNo1,0),'" & XSSHtmlEncodeV1(DDLSortPassFlag.SelectedValue) & "') ='" & XSSHtmlEncodeV1(DDLSortPassFlag.SelectedValue) & "'"
         End Select
 
-        parWhereTxt &= strTemp
+        parWhereTxt = strTemp '搜尋事由(TBFindSql)不併入語法，以參數查詢
 
         If strAcmWordNum <> "" Then
             parWhereTxt &= " And IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) ='" & Replace(strAcmWordNum, "'", "''") & "'" & vbCrLf
@@ -575,7 +575,7 @@ Partial Public Class FrmTrlPayForeignV1
             End If
         End If
 
-        dt = DB.ActMixPay.DAT.ActMixPayFun.GetAllActMainDT(MySessionTools.SessionManager.Default_Year, objParamBox.Get_AcmKidNum, 0, parAcmNo, parAcmWordNum, "1", parSMonth, XSSHtmlEncodeV1(DDLSortMonth.SelectedValue), Nothing, parWorkUnitNo, parBgtUnitNo, -1, 0, 0, -1, parField, parWhereTxt, parOrderTxt, 2, Nothing, Nothing, "1", "0")
+        dt = DB.ActMixPay.DAT.ActMixPayFun.GetAllActMainDT(MySessionTools.SessionManager.Default_Year, objParamBox.Get_AcmKidNum, 0, parAcmNo, parAcmWordNum, "1", parSMonth, XSSHtmlEncodeV1(DDLSortMonth.SelectedValue), Nothing, parWorkUnitNo, parBgtUnitNo, -1, 0, 0, -1, parField, parWhereTxt, parOrderTxt, XSSHtmlEncodeV1(TBFindSql.Value), 2, Nothing, Nothing, "1", "0")
 
         Return dt
     End Function
@@ -1228,7 +1228,7 @@ Partial Public Class FrmTrlPayForeignV1
                 strAcpPassDate = ""
             End If
             Dim strPassDTime As String = Format(Now(), "yyyy/MM/dd HH:mm:ss")
-            DB.ActMixPay.DAT.ActMixPayFun.UpdateAccPassFlag(MySessionTools.SessionManager.Default_Year, intAcmNo, intAcmNo1, MySessionTools.SessionManager.Default_Year, objUCAcpPayNoPrv.acpPayNoPrv, IIf(CBAccPassFlag.Checked, "1", "0"), strAcpPassDate, MySessionTools.SessionManager.Login_UserName, strPassDTime, Nothing, Nothing, Nothing)
+            DB.ActMixPay.DAT.ActMixPayFun.UpdateAccPassFlag(MySessionTools.SessionManager.Default_Year, intAcmNo, intAcmNo1, MySessionTools.SessionManager.Default_Year, objUCAcpPayNoPrv.acpPayNoPrv, IIf(CBAccPassFlag.Checked, "1", "0"), strAcpPassDate, MySessionTools.SessionManager.Login_UserName, strPassDTime, parSqlCm, parSqlCn, parSqlTrans)
 
             '處理最終確定旗號
             UpdateFinalFlag(strAcpPassDate, parSqlCn, parSqlTrans) '處理最終確定旗號

@@ -56,7 +56,7 @@ Public Class BrowseTests
         Assert.Equal(AllD01Dec, c.Rows())
     End Sub
 
-    <Fact> ' typing a number moves the grid and dropdowns to it, unknown numbers alert
+    <Fact> ' typing a number moves the grid and dropdowns to it, unknown numbers and a non-numeric sub-number alert
     Public Sub FindByNumber_MovesToRecord_OrAlerts()
         Dim c = WebFormClient.SignedIn()
         c.PostBack("TBSearchSql", Nothing, {"TBSearchSql", "A0003-1"})
@@ -65,6 +65,8 @@ Public Class BrowseTests
         c.PostBack("TBSearchSql", Nothing, {"TBSearchSql", "A0019"})
         Assert.Equal({"11", "D01", "A0019"}, {c.Value("DDLSortMonth"), c.Value("DDLSortDep"), c.SelectedRow()(0)})
         c.PostBack("TBSearchSql", Nothing, {"TBSearchSql", "A9999"})
+        Assert.Contains(c.Alerts(), Function(a) a.Contains("查無此動支編號"))
+        c.PostBack("TBSearchSql", Nothing, {"TBSearchSql", "A0003-x"})
         Assert.Contains(c.Alerts(), Function(a) a.Contains("查無此動支編號"))
     End Sub
 
@@ -85,11 +87,11 @@ Public Class BrowseTests
         Assert.Equal(AllD01Dec, c.Rows())
         c.PostBack(c.Link("選</a>\s*</td><td>\s*<span[^>]*>A0002<"))
         Assert.Equal("1", c.Value("DDLAcpPayNoPrv"))
-        c.PostBack("", "BtnSearch=搜尋", {"TBFindSql", " And IsNull(M1.acmMemo, M.acmMemo) LIKE '%考察 1%'"})
+        c.PostBack("", "BtnSearch=搜尋", {"TBFindSql", "考察 1"})
         Assert.Equal({"A0019", "A0018", "A0017", "A0016", "A0015", "A0014", "A0013", "A0011", "A0010", "A0001"}, c.Rows())
         Assert.Equal({"10", "0", "", "A0019", ""}, {c.Value("LBRecordCnt"), c.Value("DDLSortMonth"), c.Value("DDLSortDep"), c.Value("LBAcmWordNum"), c.Value("DDLAcpPayNoPrv")})
         Assert.True(c.Has("BtnEdit", "disabled") AndAlso c.Has("BtnDelete", "disabled") AndAlso c.Has("BtnPrint", "disabled"))
-        c.PostBack("", "BtnSearch=搜尋", {"TBFindSql", " And IsNull(M1.acmMemo, M.acmMemo) LIKE '%zzz%'"})
+        c.PostBack("", "BtnSearch=搜尋", {"TBFindSql", "zzz"})
         Assert.Equal({"0", ""}, {c.Value("LBRecordCnt"), c.Value("DDLAcpPayNoPrv")})
         Assert.True(c.Has("BtnPrint", "disabled"))
     End Sub

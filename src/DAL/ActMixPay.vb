@@ -1,16 +1,17 @@
 Imports DB.BaseSql.DAT
 Imports MyExtensionsTools.ExtenDate
+Imports System.Text.RegularExpressions
 
 Namespace Global.DB.ActMixPay.DAT
     Public Class ActMixPayFun
         ''' <summary>
-        ''' 年度的動支資料(主檔 M，副號 M1)，依種類、月份(起月為 0 時只取迄月，迄月為 0 時全年)、單位，再加上呼叫者的條件與排序。
+        ''' 年度的動支資料(主檔 M，副號 M1)，依種類、月份(起月為 0 時只取迄月，迄月為 0 時全年)、單位、事由含 parFindTxt，再加上呼叫者的條件與排序(欄名 ASC/DESC)。
         ''' parOption1..4 與 parOptions 為呼叫端傳入的其他選項，此頁不使用。
         ''' </summary>
         Public Shared Function GetAllActMainDT(parAcmYear As Integer, parAcmKidNum As String, parAcmNo1 As Integer, parAcmNo As Integer, parAcmWordNum As String,
                                                parStatus As String, parSMonth As Integer, parEMonth As String, parWorkUserNo As String, parWorkUnitNo As String,
                                                parBgtUnitNo As String, parOption1 As Integer, parOption2 As Integer, parOption3 As Integer, parOption4 As Integer,
-                                               parField As String, parWhereTxt As String, parOrderTxt As String, ParamArray parOptions() As Object) As DataTable
+                                               parField As String, parWhereTxt As String, parOrderTxt As String, parFindTxt As String, ParamArray parOptions() As Object) As DataTable
             Dim intEMonth As Integer = Val(parEMonth & ""),
                 intSMonth As Integer = If(parSMonth > 0, parSMonth, intEMonth),
                 dtmFrom As Date = DateSerial(parAcmYear + 1911, Math.Max(intSMonth, 1), 1),
@@ -25,9 +26,10 @@ Namespace Global.DB.ActMixPay.DAT
                 "WHERE M.acmYear = @year AND (IsNull(M.acmKidNum, '') = @kid AND (@acmNo <= 0 OR M.acmNo = @acmNo) " &
                 "AND (@wordNum = '' OR M.acmWordNum = @wordNum) AND (@eMonth = 0 OR (M.acmDate >= @from AND M.acmDate < @to)) " &
                 "AND (@workUnit = '' OR IsNull(M1.acmWorkUnitNo, M.acmWorkUnitNo) = @workUnit) AND (@bgtUnit = '' OR M.acmBgtUnitNo = @bgtUnit) " &
-                parWhereTxt & ") ORDER BY " & If(parOrderTxt <> "", parOrderTxt, "acmNo DESC, acmNo1 DESC"),
+                "AND (@find = '' OR IsNull(M1.acmMemo, M.acmMemo) LIKE @find) " &
+                parWhereTxt & ") ORDER BY " & If(Regex.IsMatch(parOrderTxt & "", "^\w+ (ASC|DESC)$"), parOrderTxt, "acmNo DESC, acmNo1 DESC"),
                 Nothing, Nothing, "@year", parAcmYear, "@kid", parAcmKidNum & "", "@acmNo", parAcmNo, "@wordNum", parAcmWordNum & "",
-                "@eMonth", intEMonth, "@from", dtmFrom, "@to", dtmTo, "@workUnit", parWorkUnitNo & "", "@bgtUnit", parBgtUnitNo & "")
+                "@eMonth", intEMonth, "@from", dtmFrom, "@to", dtmTo, "@workUnit", parWorkUnitNo & "", "@bgtUnit", parBgtUnitNo & "", "@find", If(parFindTxt <> "", "%" & parFindTxt & "%", ""))
         End Function
 
         ''' <summary>記錄主計審核</summary>
