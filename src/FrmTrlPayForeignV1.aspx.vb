@@ -560,7 +560,8 @@ Partial Public Class FrmTrlPayForeignV1
                 strTemp &= " And dbo.fn_GetSortPassFlagByMixPay(IsNull(M1.acmYear, M.acmYear), IsNull(M1.acmNo, M.acmNo),IsNull(M1.acmNo1,0),'" & XSSHtmlEncodeV1(DDLSortPassFlag.SelectedValue) & "') ='" & XSSHtmlEncodeV1(DDLSortPassFlag.SelectedValue) & "'"
         End Select
 
-        parWhereTxt = strTemp '搜尋事由(TBFindSql)不併入語法，以參數查詢
+        Dim strFindTxt As String = parWhereTxt '呼叫端傳入的搜尋事由(TBFindSql)不併入語法，以參數查詢
+        parWhereTxt = strTemp
 
         If strAcmWordNum <> "" Then
             parWhereTxt &= " And IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) ='" & Replace(strAcmWordNum, "'", "''") & "'" & vbCrLf
@@ -575,7 +576,7 @@ Partial Public Class FrmTrlPayForeignV1
             End If
         End If
 
-        dt = DB.ActMixPay.DAT.ActMixPayFun.GetAllActMainDT(MySessionTools.SessionManager.Default_Year, objParamBox.Get_AcmKidNum, 0, parAcmNo, parAcmWordNum, "1", parSMonth, XSSHtmlEncodeV1(DDLSortMonth.SelectedValue), Nothing, parWorkUnitNo, parBgtUnitNo, -1, 0, 0, -1, parField, parWhereTxt, parOrderTxt, XSSHtmlEncodeV1(TBFindSql.Value), 2, Nothing, Nothing, "1", "0")
+        dt = DB.ActMixPay.DAT.ActMixPayFun.GetAllActMainDT(MySessionTools.SessionManager.Default_Year, objParamBox.Get_AcmKidNum, 0, parAcmNo, parAcmWordNum, "1", parSMonth, XSSHtmlEncodeV1(DDLSortMonth.SelectedValue), Nothing, parWorkUnitNo, parBgtUnitNo, -1, 0, 0, -1, parField, parWhereTxt, parOrderTxt, strFindTxt, 2, Nothing, Nothing, "1", "0")
 
         Return dt
     End Function
