@@ -44,9 +44,9 @@ Partial Public Class FrmTrlPayForeignV1
     Dim strMenuID As String
     Dim strAcmWordNum As String '編號
     Dim strLoadAddMe As String = "" '要載入但被過濾的資料
-    Dim strAddAcmNo As Int32 '新增到榜單時主會計流水號
-    Dim strAddAcmNo1 As Int32 '新增到榜單時副會計流水號
-    Dim strAddAcmYear As Int32 '新增到榜單時的會計年度
+    Dim intAddAcmNo As Int32 '新增到榜單時主會計流水號
+    Dim intAddAcmNo1 As Int32 '新增到榜單時副會計流水號
+    Dim intAddAcmYear As Int32 '新增到榜單時的會計年度
 
     Dim bolReLoadAcpPayNoPrv As Boolean = False '是否重新設定帳務編號
 
@@ -125,7 +125,7 @@ Partial Public Class FrmTrlPayForeignV1
             ViewState("strWorkStatus") = ""
             DataGrid1.DataBind()
             If DataGrid1.Items.Count > 0 Then
-                Dim LBdgWorkStatus As Label,
+                Dim LBdgAcmWordNum As Label,
                     LBdgAcmNo, LBdgAcmNo1 As Label,
                     intAcmNo, intAcmNo1 As Int32,
                     strAcmWordNum As String = ""
@@ -139,9 +139,9 @@ Partial Public Class FrmTrlPayForeignV1
                     If LBdgAcmNo1 IsNot Nothing Then
                         intAcmNo1 = LBdgAcmNo1.Text
                     End If
-                    LBdgWorkStatus = .FindControl("LBdgAcmWordNum")
-                    If LBdgWorkStatus IsNot Nothing Then
-                        strAcmWordNum = LBdgWorkStatus.Text
+                    LBdgAcmWordNum = .FindControl("LBdgAcmWordNum")
+                    If LBdgAcmWordNum IsNot Nothing Then
+                        strAcmWordNum = LBdgAcmWordNum.Text
                     End If
                 End With
                 GetCurrentData(intAcmNo, intAcmNo1, strAcmWordNum)
@@ -157,14 +157,14 @@ Partial Public Class FrmTrlPayForeignV1
             End If
         Else
             If DataGrid1.Items.Count > 0 Then
-                Dim LBdgWorkStatus As Label,
+                Dim LBdgAcmWordNum As Label,
                     LBdgAcmNo, LBdgAcmNo1 As Label,
                     intAcmNo, intAcmNo1 As Int32,
                     strAcmWordNum As String = ""
                 CheckGrid1IndexValide()
-                If strAddAcmNo <> 0 Then
-                    MoveToCurrentData(strAddAcmNo, , , , strAddAcmNo1)
-                    strAddAcmNo = 0
+                If intAddAcmNo <> 0 Then
+                    MoveToCurrentData(intAddAcmNo, , , , intAddAcmNo1)
+                    intAddAcmNo = 0
                 Else
                     With DataGrid1.Items(DataGrid1.SelectedIndex)
                         LBdgAcmNo = .FindControl("LBdgAcmNo")
@@ -175,9 +175,9 @@ Partial Public Class FrmTrlPayForeignV1
                         If LBdgAcmNo1 IsNot Nothing Then
                             intAcmNo1 = LBdgAcmNo1.Text
                         End If
-                        LBdgWorkStatus = .FindControl("LBdgAcmWordNum")
-                        If LBdgWorkStatus IsNot Nothing Then
-                            strAcmWordNum = LBdgWorkStatus.Text
+                        LBdgAcmWordNum = .FindControl("LBdgAcmWordNum")
+                        If LBdgAcmWordNum IsNot Nothing Then
+                            strAcmWordNum = LBdgAcmWordNum.Text
                         End If
                     End With
                     GetCurrentData(intAcmNo, intAcmNo1, strAcmWordNum)
@@ -431,7 +431,7 @@ Partial Public Class FrmTrlPayForeignV1
 
     Protected Sub TBSearchSql_TextChanged(sender As Object, e As EventArgs) Handles TBSearchSql.TextChanged
         Dim aryField As String(), strAcmWordNum As String, intAcmNo1 As Int32
-        Dim strVar As String
+        Dim strResult As String
         Dim strSortDep As String = ""
         Dim intSMonth As Int32 = 0
         Dim strSortPassFlag As String = ""
@@ -443,8 +443,8 @@ Partial Public Class FrmTrlPayForeignV1
                 If Not Int32.TryParse(aryField(1), intAcmNo1) Then intAcmNo1 = -1 '副號非數字：查無此動支編號
             End If
 
-            strVar = CoreFun.ChkSearchAcmWordNumP(intDefYear, strAcmWordNum, intAcmNo1, objParamBox.Get_Mode, MySessionTools.SessionManager.Default_UnitNo, objParamBox.Get_AcmKidNum, "", "M", objParamBox.Get_LoadSortDepFlag, objParamBox.Get_ShowNotUnitPassData, strSortDep, intSMonth, strSortPassFlag)
-            If strVar = "OK" Then '有搜尋到資料
+            strResult = CoreFun.ChkSearchAcmWordNumP(intDefYear, strAcmWordNum, intAcmNo1, objParamBox.Get_Mode, MySessionTools.SessionManager.Default_UnitNo, objParamBox.Get_AcmKidNum, "", "M", objParamBox.Get_LoadSortDepFlag, objParamBox.Get_ShowNotUnitPassData, strSortDep, intSMonth, strSortPassFlag)
+            If strResult = "OK" Then '有搜尋到資料
                 TBFindSql.Value = "" '清空
                 DDLSortDep.SelectedIndex = -1
                 DDLSortMonth.SelectedIndex = -1
@@ -455,7 +455,7 @@ Partial Public Class FrmTrlPayForeignV1
                 MoveToCurrentData(, TBSearchSql.Text, TBFindSql.Value, , )
                 bolReLoadAcpPayNoPrv = True '載入帳務編號
             Else
-                WebMsgFun.Show(strVar)
+                WebMsgFun.Show(strResult)
             End If
         End If
         TBSearchSql.Text = "尋找動支編號"
@@ -888,15 +888,15 @@ Partial Public Class FrmTrlPayForeignV1
             If PageAction = EnumFun.PageAction.EditWaiting Then
                 If UpdateEditData() = "N" Then Exit Sub
                 strLoadAddMe = objUCAcmWordNum.AcmWordNum
-                strAddAcmYear = intDefYear
-                strAddAcmNo = intAcmNo
-                strAddAcmNo1 = intAcmNo1
+                intAddAcmYear = intDefYear
+                intAddAcmNo = intAcmNo
+                intAddAcmNo1 = intAcmNo1
             ElseIf PageAction = EnumFun.PageAction.AddWaiting Then
                 If UpdateAddData() = "N" Then Exit Sub
                 strLoadAddMe = objUCAcmWordNum.AcmWordNum
-                strAddAcmYear = intDefYear
-                strAddAcmNo = intAcmNo
-                strAddAcmNo1 = intAcmNo1
+                intAddAcmYear = intDefYear
+                intAddAcmNo = intAcmNo
+                intAddAcmNo1 = intAcmNo1
                 ClearGrid1Index()
             End If
 
@@ -1264,23 +1264,23 @@ Partial Public Class FrmTrlPayForeignV1
             parModifyDTime = Format(Now(), "yyyy/MM/dd HH:mm:ss")
         End If
         Dim sqlCm As SqlCommand,
-            bolTrns As Boolean = DBSQLTool.CheckConnection(sqlCm, parSqlTrans, parSqlCn)
+            bolTrans As Boolean = DBSQLTool.CheckConnection(sqlCm, parSqlTrans, parSqlCn)
         Try
 
             BasePayMDL.UpdateMyFinalFlag(intDefYear, objUCAcmWordNum.AcmWordNum, IIf(CBAccPassFlag.Checked, "1", "0"), parModifyDTime, Nothing, "12", sqlCm, parSqlCn, parSqlTrans)
-            If bolTrns Then
+            If bolTrans Then
                 parSqlTrans.Commit()
             End If
         Catch ex As Exception
 
-            If bolTrns Then
+            If bolTrans Then
                 parSqlTrans.Rollback()
                 WebMsgBox.Show(ex.Message)
             Else
                 Throw ex
             End If
         Finally
-            If bolTrns Then
+            If bolTrans Then
                 DBSQLTool.CloseCn(parSqlCn, sqlCm, parSqlTrans)
             End If
         End Try
