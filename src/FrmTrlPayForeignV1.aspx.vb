@@ -96,8 +96,7 @@ Partial Public Class FrmTrlPayForeignV1
             BtnDelete.Attributes.Add("onclick", "if(confirm('是否確定刪除本筆資料?')) return confirm('確定要永久刪除本筆資料?'); else return false;") '刪除按紐
             BtnSearch.Attributes.Add("onclick", "fnCallSearchDialog();")
             BtnSave.Attributes.Add("onclick", "DisableAfterSubmit();" & GetPostBackEventReference(BtnSave) & ";")
-            Dim strMode As String = ""
-            strMode = "'mod=" & objParamBox.Get_Mode & "'"
+            Dim strMode As String = "'mod=" & objParamBox.Get_Mode & "'"
             btnChooseTrlData.Attributes.Add("onclick", "fnOpenTrlDataChoose(" & strMode & ");")
 
             If objParamBox.Get_Mode = "2" OrElse objParamBox.Get_Mode = "3" Then
@@ -204,8 +203,8 @@ Partial Public Class FrmTrlPayForeignV1
             intAcmNo1 As Integer = 0
 
         If DataGrid1.Items.Count > 0 Then
-            intAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToString().ToMyInteger()
-            intAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToString().ToMyInteger()
+            intAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToMyInteger()
+            intAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToMyInteger()
         End If
         strAcceptParams = "&acmYear=" & intDefYear.ToString() _
                  & "&acmNo=" & intAcmNo.ToString() _
@@ -251,8 +250,8 @@ Partial Public Class FrmTrlPayForeignV1
             intAcmNo1 As Integer = 0
 
         If DataGrid1.Items.Count > 0 Then
-            intAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToString().ToMyInteger()
-            intAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToString().ToMyInteger()
+            intAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToMyInteger()
+            intAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToMyInteger()
         End If
 
         '由於此表單有UC，因此再傳入會計資料後，必須先SaveInit帳務編號
@@ -377,7 +376,7 @@ Partial Public Class FrmTrlPayForeignV1
 
     Private Sub MoveToCurrentData(Optional ByVal parAcmNo As Int32 = -1, Optional ByVal parAcmWordNum As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional parAcmNo1 As Int32 = 0)
         Dim int1Pos As Int32 = -1
-        Dim dtTemp As DataTable = New DataTable
+        Dim dtTemp As DataTable
         If objParamBox.Get_LoadSortDepFlag = "0" Then
             dtTemp = LoadGrid1Data(, , , , XSSHtmlEncodeV1(DDLSortDep.SelectedValue), , , XSSHtmlEncodeV1(TBFindSql.Value))
         Else
@@ -466,8 +465,8 @@ Partial Public Class FrmTrlPayForeignV1
             tmpAcmNo1 As Integer = 0
 
         If DataGrid1.Items.Count > 0 Then
-            tmpAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToString().ToMyInteger()
-            tmpAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToString().ToMyInteger()
+            tmpAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToMyInteger()
+            tmpAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToMyInteger()
         End If
 
         Dim dtData As DataTable = DB.ActMixPay.DAT.DAL.actPayMix.GetSelectDT(MySessionTools.SessionManager.Default_Year, tmpAcmNo, tmpAcmNo1, MySessionTools.SessionManager.Default_Year, objUCAcpPayNoPrv.acpPayNoPrv, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -491,8 +490,8 @@ Partial Public Class FrmTrlPayForeignV1
             strAbsenceNo As String
 
         If DataGrid1.Items.Count > 0 Then
-            tmpAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToString().ToMyInteger()
-            tmpAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToString().ToMyInteger()
+            tmpAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToMyInteger()
+            tmpAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToMyInteger()
         End If
 
         strAbsenceNo = DB.DALRIVIKTrl.DAT.relActTrlDataFun.GetAbsenceNo(intDefYear, tmpAcmNo, tmpAcmNo1, MySessionTools.SessionManager.Default_Year, 0, objUCAcpPayNoPrv.acpPayNoPrv, Nothing, Nothing)
@@ -814,8 +813,8 @@ Partial Public Class FrmTrlPayForeignV1
 
         If DataGrid1.Items.Count > 0 Then
             intAcmYear = MySessionTools.SessionManager.Default_Year
-            intAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToString().ToMyInteger()
-            intAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToString().ToMyInteger()
+            intAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToMyInteger()
+            intAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToMyInteger()
 
             If DB.TrlPlan.DAT.actPlanApproval.CheckPlanApprovalData(intAcmYear, intAcmNo, intAcmNo1) = False Then
                 WebMsgFun.Show("請提供出國變更核定簽影本至主計室")
@@ -881,8 +880,8 @@ Partial Public Class FrmTrlPayForeignV1
             intAcmNo1 As Integer
 
         DisableGrid1LinkBtn()
-        intAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToString().ToMyInteger()
-        intAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToString().ToMyInteger()
+        intAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToMyInteger()
+        intAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToMyInteger()
         strResult = CheckAllInputData() '全單身資料檢查
         If strResult = "OK" Then
             If PageAction = EnumFun.PageAction.EditWaiting Then
@@ -1212,8 +1211,8 @@ Partial Public Class FrmTrlPayForeignV1
         Dim intAcmNo1 As Integer = 0
 
         If DataGrid1.Items.Count > 0 Then
-            intAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToString().ToMyInteger()
-            intAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToString().ToMyInteger()
+            intAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToMyInteger()
+            intAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToMyInteger()
         End If
 
         Dim bolTrans As Boolean = DBSQLTool.CheckConnection(parSqlCm, parSqlTrans, parSqlCn)
@@ -1222,7 +1221,7 @@ Partial Public Class FrmTrlPayForeignV1
             Dim strAcpPassDate As String = ""
             If CBAccPassFlag.Checked Then
                 strAcpPassDate = TBAcmPassDate.Text.ToMyWesternDate()
-                If strAcpPassDate.ToString() = "" Then
+                If strAcpPassDate = "" Then
                     strAcpPassDate = Now.Date().ToString("yyyy/MM/dd")
                 End If
             Else
@@ -1256,8 +1255,8 @@ Partial Public Class FrmTrlPayForeignV1
         Dim intAcmNo1 As Integer = 0
 
         If DataGrid1.Items.Count > 0 Then
-            intAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToString().ToMyInteger()
-            intAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToString().ToMyInteger()
+            intAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToMyInteger()
+            intAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToMyInteger()
         End If
 
         If Not IsDate(parModifyDTime) Then
@@ -1298,8 +1297,8 @@ Partial Public Class FrmTrlPayForeignV1
         Dim intAcmNo1 As Integer = 0
 
         If DataGrid1.Items.Count > 0 Then
-            intAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToString().ToMyInteger()
-            intAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToString().ToMyInteger()
+            intAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToMyInteger()
+            intAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToMyInteger()
         End If
 
         Dim bolTrans As Boolean = DBSQLTool.CheckConnection(parSqlTrans, parsqlCn)
@@ -1335,8 +1334,8 @@ Partial Public Class FrmTrlPayForeignV1
                     tmpAcmNo1 As Integer = 0
 
                 If DataGrid1.Items.Count > 0 Then
-                    tmpAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToString().ToMyInteger()
-                    tmpAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToString().ToMyInteger()
+                    tmpAcmNo = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), String).ToMyInteger()
+                    tmpAcmNo1 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), String).ToMyInteger()
                 End If
 
                 Dim datAcmTrl As DataTable = DB.DALRIVIKTrl.DAT.DAL.ActPayTrl.GetEmptyDT()
@@ -1371,17 +1370,15 @@ Partial Public Class FrmTrlPayForeignV1
 
                         Dim dtStartDate As Date
                         Dim dtEndDate As Date
-                        Dim dtCurrectDate As Date
 
-                        If dr("出差起始日") & "" <> "" Then dtStartDate = CDate(String.Format("{0:yyyy/MM/dd}", dr("出差起始日").ToString()))
+                        If dr("出差起始日") & "" <> "" Then dtStartDate = CDate(dr("出差起始日").ToString())
                         If dr("出差結束日") & "" = "" Then dr("出差結束日") = dr("出差起始日")
-                        If dr("出差結束日") & "" <> "" Then dtEndDate = CDate(String.Format("{0:yyyy/MM/dd}", dr("出差結束日").ToString()))
+                        If dr("出差結束日") & "" <> "" Then dtEndDate = CDate(dr("出差結束日").ToString())
 
                         Dim spDate As TimeSpan = New TimeSpan(dtEndDate.Ticks - dtStartDate.Ticks)
                         Dim spdays As Integer = spDate.Days
                         For intIdx As Integer = 0 To spdays
 
-                            dtCurrectDate = dtStartDate.AddDays(intIdx)
                             drNewRow = datAcmTrlDtl.NewRow()
 
 
