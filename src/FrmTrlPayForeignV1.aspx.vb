@@ -451,7 +451,7 @@ Partial Public Class FrmTrlPayForeignV1
                 DDLSortDep.SelectedIndex = WebDDListFun.FindIdx(DDLSortDep.Items, If(strSortDep, ""), False)
                 DDLSortMonth.SelectedIndex = WebDDListFun.FindIdx(DDLSortMonth.Items, intSMonth, False)
                 DDLSortPassFlag.SelectedIndex = WebDDListFun.FindIdx(DDLSortPassFlag.Items, strSortPassFlag, False)
-                MoveToCurrentData(, TBSearchSql.Text, TBFindSql.Value, , )
+                MoveToCurrentData(, TBSearchSql.Text, TBFindSql.Value)
                 bolReLoadAcpPayNoPrv = True '載入帳務編號
             Else
                 WebMsgFun.Show(strResult)
@@ -650,7 +650,7 @@ Partial Public Class FrmTrlPayForeignV1
         Next
 
         TBOrderTxt.Value = strOrderTxt
-        BindGrid1Data(,,,,,,,)
+        BindGrid1Data()
     End Sub
 
     Private Sub GetCurrentIndex()
@@ -975,8 +975,7 @@ Partial Public Class FrmTrlPayForeignV1
         Try
             Dim intAcmNo As Int32 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo"), Int32), '傳入 
                 intAcmNo1 As Int32 = CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(DataGrid1.SelectedIndex), "LBdgAcmNo1"), Int32), '傳入
-                intAcpPayNoPrv As Int32 = objUCAcpPayNoPrv.acpPayNoPrv,
-                intAcpPayNo As Int32 = objUCAcpPayNoPrv.acpPayNo '取當筆資料的批號
+                intAcpPayNoPrv As Int32 = objUCAcpPayNoPrv.acpPayNoPrv
             Dim dtLock1 As DataTable = BL.ActBudgetCheck.Biz.ActDataFun.GetActPayVisaMixDT(intDefYear, intAcmNo, intDefYear, intAcpPayNoPrv, sqlCn, sqlTrans)
             relActTrlDataFun.UpdateRelActTrlData(intDefYear, intAcmNo, intAcmNo1, intDefYear, 0, intAcpPayNoPrv, TBAbsenceNo.Value, False, sqlCn, sqlTrans)
             objUCActPayVisaMix.DeleteData(sqlTrans) '刪除現有撥款資料
